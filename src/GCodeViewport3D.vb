@@ -623,7 +623,7 @@ Public Class GCodeViewport3D
         If _cutViewEnabled Then
             _cutViewHeightmap = New CutViewHeightmap(builder.BoundsMin, builder.BoundsMax,
                                                       _cutViewMargin, _cutViewEndmillDiam, _cutViewColor,
-                                                      _cutViewToolType, _cutViewVBitAngle)
+                                                      _cutViewToolType, _cutViewVBitAngle, _cutViewToolProfiles)
             RebuildCutViewMesh()
             ' In cut view mode, all toolpath line visuals are hidden — the 3D stock model
             ' is the visual representation of what has been cut.

@@ -1,0 +1,6 @@
+''' <summary>The cutting shape of a tool in the cut view.</summary>
+Public Enum CutToolType
+    Flat
+    Ballnose
+    VBit
+End Enum
