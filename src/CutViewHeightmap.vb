@@ -95,18 +95,23 @@ Public Class CutViewHeightmap
             Dim z = seg.P1.Z + (seg.P2.Z - seg.P1.Z) * t
             For i = Math.Max(0, CInt(Math.Floor((x - r - _originX) / _cellSize))) To Math.Min(_cellsX, CInt(Math.Ceiling((x + r - _originX) / _cellSize)))
                 For j = Math.Max(0, CInt(Math.Floor((y - r - _originY) / _cellSize))) To Math.Min(_cellsY, CInt(Math.Ceiling((y + r - _originY) / _cellSize)))
-                    Dim d = Math.Sqrt((_originX + i * _cellSize - x) ^ 2 + (_originY + j * _cellSize - y) ^ 2)
+                    Dim d = Distance(i, j, x, y)
                     If d <= r Then Lower(i, j, z + Underside(toolType, r, tanHalf, d))
                 Next
             Next
             ' The node nearest the centre is always cut, so a tool finer than a cell leaves a trace.
             Dim ni = CInt(Math.Round((x - _originX) / _cellSize)), nj = CInt(Math.Round((y - _originY) / _cellSize))
             If ni >= 0 AndAlso ni <= _cellsX AndAlso nj >= 0 AndAlso nj <= _cellsY Then
-                Dim d = Math.Sqrt((_originX + ni * _cellSize - x) ^ 2 + (_originY + nj * _cellSize - y) ^ 2)
+                Dim d = Distance(ni, nj, x, y)
                 Lower(ni, nj, If(d <= r, z + Underside(toolType, r, tanHalf, d), z))
             End If
         Next
     End Sub
+
+    ''' <summary>Distance in XY from node (i, j) to (x, y).</summary>
+    Private Function Distance(i As Integer, j As Integer, x As Double, y As Double) As Double
+        Return Math.Sqrt((_originX + i * _cellSize - x) ^ 2 + (_originY + j * _cellSize - y) ^ 2)
+    End Function
 
     ''' <summary>Height of the tool's underside above its tip at distance d from its axis.</summary>
     Private Shared Function Underside(toolType As CutToolType, r As Double, tanHalf As Double, d As Double) As Double
