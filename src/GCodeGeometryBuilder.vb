@@ -401,9 +401,9 @@ Public Class GCodeGeometryBuilder
             merged.P1 = seg.P1
             merged.P2 = endPt
             merged.IsRapid = False
-            ' The merged segment keeps the first piece's ZDepth and line index. Later pieces'
-            ' lines no longer appear in the map.
-            merged.ZDepth = seg.ZDepth
+            ' The merged segment's ZDepth is the Z of its end point, and it keeps the first piece's
+            ' line index. Later pieces' lines no longer appear in the map.
+            merged.ZDepth = endPt.Z
             merged.ToolNumber = seg.ToolNumber
             merged.SValue = seg.SValue
             decSegs.Add(merged)
@@ -457,7 +457,7 @@ Public Class GCodeGeometryBuilder
             ' Coincident end points give no unique centre, so an R arc of this kind falls back to
             ' a straight segment.
             If chord <= 0 Then arcPossible = False
-            ' Negative R is treated like positive R, so only the short arc is drawn.
+            ' A negative R asks for the arc longer than a half turn; its centre lies across the chord.
             Dim r2 As Double = Math.Abs(rVal)
             ' The 1e-6 slack lets a radius of exactly half the chord pass despite rounding.
             If arcPossible AndAlso r2 < chord / 2.0 - 0.000001 Then arcPossible = False
@@ -466,11 +466,11 @@ Public Class GCodeGeometryBuilder
                 Dim my As Double = (startY + endY) / 2.0
                 ' h is the distance from the chord midpoint to the centre along the chord's left
                 ' normal (px, py). Example: (0,0) to (10,0) with R13 gives chord 10 and h 12. The
-                ' centre is (5,12) for G3 and (5,-12) for G2.
+                ' centre is (5,12) for G3 and (5,-12) for G2; R-13 swaps them.
                 Dim h As Double = Math.Sqrt(Math.Max(0, r2 * r2 - chord * chord / 4.0))
                 Dim px As Double = -dy / chord
                 Dim py As Double = dx / chord
-                If isCW Then h = -h
+                If isCW Xor rVal < 0 Then h = -h
                 cx = mx + px * h
                 cy = my + py * h
                 r = r2
