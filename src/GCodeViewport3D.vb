@@ -311,7 +311,7 @@ Public Class GCodeViewport3D
 
     ''' <summary>
     ''' Update the camera-matched head light direction from the current camera orientation.
-    ''' Called by the PerspectiveCamera.Changed event and directly from SetCutView/InitializeComponent.
+    ''' Called by the PerspectiveCamera.Changed event and directly from SetCutView/LoadGeometry/InitializeComponent.
     ''' </summary>
     Private Sub UpdateHeadLight()
         ' The head light follows the camera's look direction, so faces turned to the viewer are
@@ -461,8 +461,12 @@ Public Class GCodeViewport3D
     ''' Load pre-built geometry from a GCodeGeometryBuilder and populate all 3D visuals.
     ''' </summary>
     Public Sub LoadGeometry(builder As GCodeGeometryBuilder)
+        ' A new file ends scrub mode, so the old file's scrub and dimmed lines leave the scene.
+        ShowAll()
         _builder = builder
         _trailLineIndex = -1
+        ' The tool model's shaft length depends on the file's depth, so its mesh is built anew.
+        _toolModelMesh = Nothing
 
         _isLaserMode = builder.IsLaserJob
         ' More than one distinct tool number switches cut colouring to the per-tool palette.
@@ -628,6 +632,8 @@ Public Class GCodeViewport3D
             ' In cut view mode, all toolpath line visuals are hidden — the 3D stock model
             ' is the visual representation of what has been cut.
             HideAllLineVisuals()
+            _isCutViewActive = True
+            UpdateHeadLight()
         End If
 
         ' Zoom runs last so the extents include every visual added above.
@@ -1195,7 +1201,13 @@ Public Class GCodeViewport3D
         End Get
         Set(value As Boolean)
             _showRapids = value
-            If _rapidLines IsNot Nothing Then SetChildVisible(_rapidLines, _toolpathGroup, value)
+            ' While scrubbing or in cut view the full rapids stay out of the scene; scrub rapids are
+            ' rebuilt instead.
+            If _rapidLines IsNot Nothing Then SetChildVisible(_rapidLines, _toolpathGroup, value AndAlso Not _scrubMode AndAlso Not _cutViewEnabled)
+            If _scrubMode AndAlso Not _cutViewEnabled Then
+                _scrubMode = False
+                ShowUpToLine(_scrubLineIndex)
+            End If
         End Set
     End Property
 
@@ -1204,13 +1216,19 @@ Public Class GCodeViewport3D
     Public Sub SetToolVisible(toolNumber As Integer, visible As Boolean)
         If _toolCutLines.ContainsKey(toolNumber) Then
             _toolVisibility(toolNumber) = visible
+            ' While scrubbing or in cut view the tool's full lines stay out of the scene; scrub
+            ' lines are rebuilt instead.
             For Each lv In _toolCutLines(toolNumber)
-                If visible Then
+                If visible AndAlso Not _scrubMode AndAlso Not _cutViewEnabled Then
                     If Not _toolpathGroup.Children.Contains(lv) Then _toolpathGroup.Children.Add(lv)
                 Else
                     If _toolpathGroup.Children.Contains(lv) Then _toolpathGroup.Children.Remove(lv)
                 End If
             Next
+            If _scrubMode AndAlso Not _cutViewEnabled Then
+                _scrubMode = False
+                ShowUpToLine(_scrubLineIndex)
+            End If
         End If
     End Sub
 
@@ -1385,6 +1403,8 @@ Public Class GCodeViewport3D
         _cutViewEnabled = enabled
         _cutViewToolType = toolType
         _cutViewVBitAngle = vBitAngle
+        ' The tool model is built from these settings, so its mesh is built anew.
+        _toolModelMesh = Nothing
 
         ' Enabling before any geometry loads only stores the settings; LoadGeometry builds the
         ' heightmap later.
@@ -1406,6 +1426,9 @@ Public Class GCodeViewport3D
             End If
             _cutViewModel = Nothing
             _cutViewHeightmap = Nothing
+            ' Bring back the work envelope and the trail that HideAllLineVisuals took out.
+            If _builder IsNot Nothing Then SetChildVisible(_workEnvelope, _toolpathGroup, True)
+            If _completedTrailLines IsNot Nothing Then SetChildVisible(_completedTrailLines, _toolpathGroup, True)
             ' Restore line visuals
             If _scrubMode Then
                 ' Re-enter scrub mode which rebuilds scrub geometry
@@ -1455,6 +1478,7 @@ Public Class GCodeViewport3D
     ''' <summary>Set per-tool cutting profiles for tool-based material removal in cut view.</summary>
     Public Sub SetToolProfiles(profiles As Dictionary(Of Integer, ToolCutProfile))
         _cutViewToolProfiles = profiles
+        _toolModelMesh = Nothing
         If _cutViewHeightmap IsNot Nothing Then
             _cutViewHeightmap.ToolProfiles = profiles
             ' New profiles change how segments cut, so the cached cut state is dropped.
