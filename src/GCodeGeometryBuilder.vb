@@ -204,11 +204,10 @@ Public Class GCodeGeometryBuilder
             ' motion mode carry over to later lines.
             For Each tok As String In tokens
                 If tok.StartsWith("G") AndAlso tok.Length >= 2 Then
-                    Dim gStr As String = tok.Substring(1)
                     Dim gNum As Integer = -1
                     ' NumberStyles.None takes "G01" as 1 but rejects "G1.1" and signs, so those
                     ' words are ignored.
-                    If Integer.TryParse(gStr, Globalization.NumberStyles.None, Globalization.CultureInfo.InvariantCulture, gNum) Then
+                    If Integer.TryParse(tok.Substring(1), Globalization.NumberStyles.None, Globalization.CultureInfo.InvariantCulture, gNum) Then
                         Select Case gNum
                             Case 0 : motion = "G0"
                             Case 1 : motion = "G1"
@@ -359,26 +358,26 @@ Public Class GCodeGeometryBuilder
             ' Look ahead for collinear segments with same properties
             Dim endPt As Point3D = seg.P2
             Dim ux As Double = dx, uy As Double = dy, uz As Double = dz
-            Dim invLen As Double = Math.Sqrt(lenSq)
-            ux /= invLen : uy /= invLen : uz /= invLen
+            Dim segLen As Double = Math.Sqrt(lenSq)
+            ux /= segLen : uy /= segLen : uz /= segLen
             ' accumLen starts at the first segment's length. ux, uy, uz now hold its unit
             ' direction.
-            Dim accumLen As Double = invLen ' total length accumulated so far
+            Dim accumLen As Double = segLen ' total length accumulated so far
             Dim j As Integer = i + 1
             While j < orig.Count
-                Dim [next] As LineSegment3D = orig(j)
+                Dim nextSeg As LineSegment3D = orig(j)
                 ' Must have same tool, same S value, and connect to current end point
-                If [next].ToolNumber <> seg.ToolNumber OrElse
-                   [next].SValue <> seg.SValue OrElse
-                   Math.Abs([next].P1.X - endPt.X) > 0.001 OrElse
-                   Math.Abs([next].P1.Y - endPt.Y) > 0.001 OrElse
-                   Math.Abs([next].P1.Z - endPt.Z) > 0.001 Then
+                If nextSeg.ToolNumber <> seg.ToolNumber OrElse
+                   nextSeg.SValue <> seg.SValue OrElse
+                   Math.Abs(nextSeg.P1.X - endPt.X) > 0.001 OrElse
+                   Math.Abs(nextSeg.P1.Y - endPt.Y) > 0.001 OrElse
+                   Math.Abs(nextSeg.P1.Z - endPt.Z) > 0.001 Then
                     Exit While
                 End If
                 ' Check direction is same (dot product ~ 1.0)
-                Dim ndx As Double = [next].P2.X - [next].P1.X
-                Dim ndy As Double = [next].P2.Y - [next].P1.Y
-                Dim ndz As Double = [next].P2.Z - [next].P1.Z
+                Dim ndx As Double = nextSeg.P2.X - nextSeg.P1.X
+                Dim ndy As Double = nextSeg.P2.Y - nextSeg.P1.Y
+                Dim ndz As Double = nextSeg.P2.Z - nextSeg.P1.Z
                 Dim nLen As Double = Math.Sqrt(ndx * ndx + ndy * ndy + ndz * ndz)
                 ' Near-zero pieces are absorbed without moving endPt.
                 If nLen < 0.0001 Then
@@ -391,7 +390,7 @@ Public Class GCodeGeometryBuilder
                 If dot < 0.9998 OrElse accumLen + nLen > 50.0 Then  ' ~1 degree tolerance, 50mm max merged length
                     Exit While
                 End If
-                endPt = [next].P2
+                endPt = nextSeg.P2
                 accumLen += nLen
                 j += 1
             End While
@@ -458,22 +457,22 @@ Public Class GCodeGeometryBuilder
             ' a straight segment.
             If chord <= 0 Then arcPossible = False
             ' A negative R asks for the arc longer than a half turn; its centre lies across the chord.
-            Dim r2 As Double = Math.Abs(rVal)
+            Dim absR As Double = Math.Abs(rVal)
             ' The 1e-6 slack lets a radius of exactly half the chord pass despite rounding.
-            If arcPossible AndAlso r2 < chord / 2.0 - 0.000001 Then arcPossible = False
+            If arcPossible AndAlso absR < chord / 2.0 - 0.000001 Then arcPossible = False
             If arcPossible Then
                 Dim mx As Double = (startX + endX) / 2.0
                 Dim my As Double = (startY + endY) / 2.0
                 ' h is the distance from the chord midpoint to the centre along the chord's left
                 ' normal (px, py). Example: (0,0) to (10,0) with R13 gives chord 10 and h 12. The
                 ' centre is (5,12) for G3 and (5,-12) for G2; R-13 swaps them.
-                Dim h As Double = Math.Sqrt(Math.Max(0, r2 * r2 - chord * chord / 4.0))
+                Dim h As Double = Math.Sqrt(Math.Max(0, absR * absR - chord * chord / 4.0))
                 Dim px As Double = -dy / chord
                 Dim py As Double = dx / chord
                 If isCW Xor rVal < 0 Then h = -h
                 cx = mx + px * h
                 cy = my + py * h
-                r = r2
+                r = absR
             Else
                 cx = 0 : cy = 0 : r = 0
             End If
@@ -510,7 +509,7 @@ Public Class GCodeGeometryBuilder
 
         Dim prevPt As Point3D = New Point3D(startX, startY, startZ)
         For s As Integer = 1 To numSegments
-            Dim t As Double = CDbl(s) / CDbl(numSegments)
+            Dim t As Double = s / numSegments
             Dim angle As Double = startAngle + sweep * t
             Dim px As Double = cx + r * Math.Cos(angle)
             Dim py As Double = cy + r * Math.Sin(angle)
