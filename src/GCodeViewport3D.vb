@@ -94,7 +94,7 @@ Public Class GCodeViewport3D
     ''' <summary>
     ''' Time of the last hover hit test, used to space out the scans.
     ''' </summary>
-    Private _hitTestThrottle As DateTime = DateTime.MinValue
+    Private _lastHitTestTime As DateTime = DateTime.MinValue
 
 #End Region
 
@@ -182,7 +182,7 @@ Public Class GCodeViewport3D
         }
 #End Region
 
-#Region "Initialize x3 Parts. Main Initialization, Set Preset Views, Defint Control"
+#Region "Initialization"
 
     Public Sub New()
         InitializeComponent()
@@ -227,9 +227,9 @@ Public Class GCodeViewport3D
         _viewport.Children.Add(lightModel)
 
         ' Update headlight direction when the camera moves
-        AddHandler DirectCast(_viewport.Camera, PerspectiveCamera).Changed, Sub()
-                                                                                UpdateHeadLight()
-                                                                            End Sub
+        AddHandler _viewport.Camera.Changed, Sub()
+                                                 UpdateHeadLight()
+                                             End Sub
 
         ' --- Grid ---
         _gridLines = New GridLinesVisual3D() With {
@@ -377,7 +377,7 @@ Public Class GCodeViewport3D
     ''' machine space shifted by the WCO offset.
     ''' Moves all toolpath lines via a Translate3D on the ModelVisual3D parent.
     ''' </summary>
-    Public Overloads Sub SetWorkOffset(wcoX As Double, wcoY As Double, wcoZ As Double)
+    Public Sub SetWorkOffset(wcoX As Double, wcoY As Double, wcoZ As Double)
         _wcoX = wcoX
         _wcoY = wcoY
         _wcoZ = wcoZ
@@ -642,7 +642,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "Postion Axes"
+#Region "Position Axes"
     ''' <summary>Rescale axis indicator arrows and label positions to match the given length.</summary>
     Private Sub ScaleAxes(length As Double)
         PositionAxes(length, New Point3D(0, 0, 0))
@@ -807,7 +807,7 @@ Public Class GCodeViewport3D
         _dimmedRapidLines = Nothing
 
         ' Sort cut segments into executed (bright) and unexecuted (dim) buckets
-        Dim execToolGroups As New Dictionary(Of Color, Point3DCollection)()
+        Dim execColorGroups As New Dictionary(Of Color, Point3DCollection)()
         Dim dimColorGroups As New Dictionary(Of Color, Point3DCollection)()
 
         For segIdx = 0 To _builder.CutSegments.Count - 1
@@ -834,11 +834,11 @@ Public Class GCodeViewport3D
             Dim segLine = _builder.CutSegmentLineMap(segIdx)
             If segLine <= lineIndex Then
                 ' Executed — bright color in the execution buckets
-                If Not execToolGroups.ContainsKey(segColor) Then
-                    execToolGroups(segColor) = New Point3DCollection()
+                If Not execColorGroups.ContainsKey(segColor) Then
+                    execColorGroups(segColor) = New Point3DCollection()
                 End If
-                execToolGroups(segColor).Add(seg.P1)
-                execToolGroups(segColor).Add(seg.P2)
+                execColorGroups(segColor).Add(seg.P1)
+                execColorGroups(segColor).Add(seg.P2)
             Else
                 ' Unexecuted — alpha-reduced dim color
                 Dim dimColor = Color.FromArgb(25, segColor.R, segColor.G, segColor.B)
@@ -851,7 +851,7 @@ Public Class GCodeViewport3D
         Next
 
         ' Create bright visuals grouped by color
-        For Each colorEntry In execToolGroups
+        For Each colorEntry In execColorGroups
             Dim lv As New LinesVisual3D With {
                 .Color = colorEntry.Key,
                 .Thickness = 1.5,
@@ -1183,7 +1183,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "Set Visibility State for Toolepath trace - Rapids, tools, lasers"
+#Region "Set Visibility State for Toolpath trace - Rapids, tools, lasers"
 
     ''' <summary>Add or remove a child visual from a parent container.</summary>
     Private Sub SetChildVisible(child As Visual3D, parent As ModelVisual3D, visible As Boolean)
@@ -1286,8 +1286,8 @@ Public Class GCodeViewport3D
         Dim now = DateTime.UtcNow
         ' Each hit test projects every cut segment. The 50 ms gap limits this to about 20 scans
         ' per second.
-        If (now - _hitTestThrottle).TotalMilliseconds < 50 Then Exit Sub
-        _hitTestThrottle = now
+        If (now - _lastHitTestTime).TotalMilliseconds < 50 Then Exit Sub
+        _lastHitTestTime = now
 
         If _builder Is Nothing OrElse _builder.CutSegments.Count = 0 Then Exit Sub
 
@@ -1432,11 +1432,10 @@ Public Class GCodeViewport3D
             ' Restore line visuals
             If _scrubMode Then
                 ' Re-enter scrub mode which rebuilds scrub geometry
-                Dim ln = _scrubLineIndex
                 ' Clearing the flag stops ShowUpToLine from skipping the same index, so it hides
                 ' the originals and rebuilds the scrub lines.
                 _scrubMode = False
-                ShowUpToLine(ln)
+                ShowUpToLine(_scrubLineIndex)
             Else
                 ' Restore original cut lines (respecting per-tool visibility)
                 For Each entry In _toolCutLines
