@@ -462,6 +462,8 @@ Public Class GCodeViewport3D
     ''' </summary>
     Public Sub LoadGeometry(builder As GCodeGeometryBuilder)
         ' A new file ends scrub mode, so the old file's scrub and dimmed lines leave the scene.
+        ' The old stock is dropped first, so ShowAll does not cut it again only to be replaced.
+        _cutViewHeightmap = Nothing
         ShowAll()
         _builder = builder
         _trailLineIndex = -1
